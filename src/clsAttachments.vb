@@ -68,4 +68,21 @@ Public Class clsAttachments
         End Try
     End Sub
 
+    Public Sub Load()
+        Dim oRs As New ADODB.Recordset
+        Try
+            ' Clearing first lets Load run again without keeping entries of an earlier load.
+            Clear()
+            oRs.Open(CreateCommand("SELECT * FROM ""CRAttachments"" WHERE ""CRExportCode"" = ?", ExportCode))
+            Do While Not oRs.EOF
+                ' Stored paths are loaded as they are, without the existence check of Add.
+                lAttachments.Add(oRs.Fields.Item("FilePath").Value.ToString)
+                oRs.MoveNext()
+            Loop
+            oRs.Close()
+        Catch ex As Exception
+            Throw New Exception("LoadAttachments : " + ex.Message)
+        End Try
+    End Sub
+
 End Class

@@ -142,10 +142,10 @@ Public Class clsFileRPT
             Else
                 Throw New Exception("Vous ne pouvez pas exécuter ce fichier car il n'est pas enregistré dans la base de données.")
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If Runtime.InteropServices.Marshal.IsComObject(oRs) Then Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
             oRs = Nothing
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If Runtime.InteropServices.Marshal.IsComObject(oRs) Then Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
             oRs = Nothing
             ' The stack trace is appended to the message because the new exception does not keep
             ' the caught one as its inner exception.

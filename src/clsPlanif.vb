@@ -354,13 +354,13 @@ Public Class clsPlanif
             End If
             ' Releases the COM recordset on the success path; the catch below does the same after
             ' its own update.
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If Runtime.InteropServices.Marshal.IsComObject(rs) Then Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             rs = Nothing
         Catch ex As Exception
             ' Clearing the marker here keeps a failed run from leaving the schedule flagged as
             ' running. The error is then rethrown with the "ExecutePlanification : " prefix.
             rs.Open("UPDATE ""Planifications"" SET ""DateRunningExecution"" = NULL WHERE ""Code"" = " & CInt(Me.Code).ToString, cnADO, 3, 3)
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            If Runtime.InteropServices.Marshal.IsComObject(rs) Then Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             rs = Nothing
             Throw New Exception("ExecutePlanification : " & ex.Message)
         End Try
