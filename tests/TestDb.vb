@@ -42,10 +42,12 @@ Friend Module TestDb
         End SyncLock
     End Function
 
+    ''' <summary>The first value of the query, Nothing for no row or NULL.</summary>
     Friend Function Scalar(ByVal pSQL As String) As Object
         Dim rs As New ADODB.Recordset
         rs.Open(pSQL, Cn)
-        Return If(rs.EOF, Nothing, rs.Fields.Item(0).Value)
+        If rs.EOF OrElse IsDBNull(rs.Fields.Item(0).Value) Then Return Nothing
+        Return rs.Fields.Item(0).Value
     End Function
 
     Friend Function NewTask() As String
