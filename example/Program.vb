@@ -22,7 +22,8 @@ Module Program
         Dim oExport As New clsExport("", cn, enExecMode.exManual)
         oExport.Name = "Invoice"
         oExport.FileCode = strFileCode
-        oExport.CnxName = cn.ConnectionString.Split("="c).Last
+        ' The SAP company that the export queries is this same database (see the SAPbobsCOM stand-in).
+        oExport.CnxName = "b1crystalbox"
         oExport.ParamsRPTSQL = "SELECT 'C20000' AS ""CardCode"", 'Maxi Teq' AS ""CardName"""
         oExport.ParamsRPT.Add("Customer", "$[CardName]")
         oExport.ExportFilePath = IO.Path.Combine(strFolder, "out")
