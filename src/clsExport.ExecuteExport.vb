@@ -55,7 +55,10 @@ Partial Public Class clsExport
                     oReport.Close()
                 End Try
 
-                ' A receiver holding an "@" is an e-mail address, any other an SAP user.
+                ' A receiver holding an "@" is an e-mail address, any other an SAP user; both get the
+                ' same subject and text.
+                Dim strSubject As String = ReplaceAlias(MailSubject, oRow)
+                Dim strBody As String = ReplaceAlias(MailBody, oRow)
                 Dim lEmails As List(Of String) = QueryColumn(ReplaceAlias(EmailSQL, oRow), oComp)
                 Dim lUsers As New List(Of String)
                 For Each strKey As String In Receivers.htEmailsValues.Keys
@@ -77,9 +80,9 @@ Partial Public Class clsExport
                         For Each strEmail As String In lEmails
                             oMail.To.Add(strEmail)
                         Next
-                        oMail.Subject = ReplaceAlias(MailSubject, oRow)
-                        oMail.Body = ReplaceAlias(MailBody, oRow)
-                        If MailBodyEncodingHTML Then oMail.Body = Net.WebUtility.HtmlEncode(oMail.Body).Replace(vbCrLf, "<br>").Replace(vbLf, "<br>")
+                        oMail.Subject = strSubject
+                        oMail.Body = strBody
+                        If MailBodyEncodingHTML Then oMail.Body = Net.WebUtility.HtmlEncode(strBody).Replace(vbCrLf, "<br>").Replace(vbLf, "<br>")
                         oMail.IsBodyHtml = MailBodyForceHTML Or MailBodyEncodingHTML
                         Dim lFiles As New List(Of String)(Attachments.lAttachments)
                         If strExportFile <> "" Then lFiles.Insert(0, strExportFile)
@@ -95,8 +98,8 @@ Partial Public Class clsExport
 
                 If lUsers.Count > 0 Then
                     Dim oMsg As SAPbobsCOM.Messages = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oMessages)
-                    oMsg.Subject = ReplaceAlias(MailSubject, oRow)
-                    oMsg.MessageText = ReplaceAlias(MailBody, oRow)
+                    oMsg.Subject = strSubject
+                    oMsg.MessageText = strBody
                     For i As Integer = 0 To lUsers.Count - 1
                         If i > 0 Then oMsg.Recipients.Add()
                         oMsg.Recipients.SetCurrentLine(i)
