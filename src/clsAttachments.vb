@@ -52,12 +52,20 @@ Public Class clsAttachments
                 Dim sSQL As String
                 Dim sFilePath As String
                 ' Old rows are deleted before the list is inserted, so an attachment removed from
-                ' the list disappears from the table on the next Save.
+                ' the list disappears from the table on the next Save. One transaction keeps the old
+                ' rows when an insert fails.
                 sSQL = "DELETE FROM ""CRAttachments"" WHERE ""CRExportCode"" = (SELECT ""Code"" FROM ""CRExports"" WHERE ""Code"" = ?)"
-                oRs.Open(CreateCommand(sSQL, ExportCode))
-                For Each sFilePath In lAttachments
-                    oRs.Open(CreateCommand("INSERT INTO ""CRAttachments""(""CRExportCode"", ""FilePath"") VALUES(?, ?)", ExportCode, sFilePath))
-                Next
+                cnADO.BeginTrans()
+                Try
+                    oRs.Open(CreateCommand(sSQL, ExportCode))
+                    For Each sFilePath In lAttachments
+                        oRs.Open(CreateCommand("INSERT INTO ""CRAttachments""(""CRExportCode"", ""FilePath"") VALUES(?, ?)", ExportCode, sFilePath))
+                    Next
+                    cnADO.CommitTrans()
+                Catch
+                    cnADO.RollbackTrans()
+                    Throw
+                End Try
             Else
                 Throw New Exception("Le code de l'export est vide !")
             End If

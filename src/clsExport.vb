@@ -196,9 +196,9 @@ Partial Public Class clsExport
                     ' lock, the same pair used for every statement in clsExport.
                     rs.Open(strSQL, cnADO, 3, 3)
 
-                    ' The new row's key is taken as the highest Code in CRExports right after
-                    ' the insert.
-                    strSQL = "SELECT MAX(""Code"") AS ""Code"" FROM ""CRExports"""
+                    ' The new row's key is the last value of the CRExports sequence taken in
+                    ' this session, so a row inserted meanwhile by another client is not read.
+                    strSQL = "SELECT currval(pg_get_serial_sequence('""CRExports""', 'Code')) AS ""Code"""
                     rs.Open(strSQL, cnADO, 3, 3)
                     Dim strCode As String = rs.Fields.Item("Code").Value.ToString
                     rs.Close()
@@ -347,6 +347,7 @@ Partial Public Class clsExport
                         ScriptAfterSuccess = .Item("AfterScriptOnSuccess").Value.ToString
                         ScriptAfterError = .Item("AfterScriptOnError").Value.ToString
                     End With
+                    rs.Close()
                 Else : rs.Close() : Throw New Exception("L'export n'existe pas dans la base de données !")
                 End If
             Catch ex As Exception
@@ -418,11 +419,13 @@ Partial Public Class clsExport
                             While intPositionAlias >= 0 AndAlso intPositionAlias < strUserQuery.Length - 1
                                 If strUserQuery(intPositionAlias + 1).ToString <> "[" Then 'Si l'alias n'est pas déjà au format $[x]
                                     If IsNumeric(strUserQuery(intPositionAlias + 1).ToString) Then 'Si l'alias est du type $x
-                                        Dim strAlias As String = "$" & strUserQuery(intPositionAlias + 1).ToString
-                                        ' Replace rewrites every occurrence of this alias at
-                                        ' once; for example, "WHERE a = $0 AND b = $0" becomes
-                                        ' "WHERE a = $[0] AND b = $[0]" in one step.
-                                        strUserQuery = strUserQuery.Replace(strAlias, "$[" & strUserQuery(intPositionAlias + 1).ToString & "]")
+                                        Dim strIndex As String = Text.RegularExpressions.Regex.Match(strUserQuery.Substring(intPositionAlias + 1), "^[0-9]+").Value
+                                        Dim strAlias As String = "$" & strIndex
+                                        ' The alias takes all its digits, and every occurrence of
+                                        ' it is rewritten at once; for example, "WHERE a = $0 AND
+                                        ' b = $0" becomes "WHERE a = $[0] AND b = $[0]" in one
+                                        ' step, while $01 or $12 is left to its own turn.
+                                        strUserQuery = Text.RegularExpressions.Regex.Replace(strUserQuery, Text.RegularExpressions.Regex.Escape(strAlias) & "(?![0-9])", "$$[" & strIndex & "]")
                                         blnReturn = True
                                         ' The string length changed, so the scan restarts from
                                         ' the start. Aliases already converted are skipped by
@@ -483,8 +486,9 @@ Public Class clsParamsRPT
     End Function
     ''' <summary>
     ''' Replaces all stored parameters of the export: it deletes its CRParams rows, then inserts
-    ''' one row per entry. Errors are shown in a message box and not rethrown, so the header
-    ''' save that called it still returns its key.
+    ''' one row per entry, in one transaction that keeps the old rows when an insert fails. Errors
+    ''' are shown in a message box and not rethrown, so the header save that called it still
+    ''' returns its key.
     ''' </summary>
     Friend Sub Save()
         Try
@@ -493,12 +497,19 @@ Public Class clsParamsRPT
                 Dim rs As New ADODB.Recordset
                 Dim strSQL As String
                 strSQL = "DELETE FROM ""CRParams"" WHERE ""CRExportCode"" = (SELECT ""Code"" FROM ""CRExports"" WHERE ""Code"" = " & ExportCode & ")"
-                rs.Open(strSQL, cnADO, 3, 3)
-                For Each MonparamsRPT As String In htParamsValue.Keys
-                    ' Name and value are quoted with single quotes doubled, while ExportCode
-                    ' goes in without quotes.
-                    rs.Open("INSERT INTO ""CRParams""(""CRExportCode"", ""Params"", ""ParamsValues"") VALUES(" & ExportCode & ", '" & Replace(MonparamsRPT, "'", "''") & "', '" & Replace(GetValue(MonparamsRPT), "'", "''") & "')", cnADO, 3, 3)
-                Next
+                cnADO.BeginTrans()
+                Try
+                    rs.Open(strSQL, cnADO, 3, 3)
+                    For Each MonparamsRPT As String In htParamsValue.Keys
+                        ' Name and value are quoted with single quotes doubled, while ExportCode
+                        ' goes in without quotes.
+                        rs.Open("INSERT INTO ""CRParams""(""CRExportCode"", ""Params"", ""ParamsValues"") VALUES(" & ExportCode & ", '" & Replace(MonparamsRPT, "'", "''") & "', '" & Replace(GetValue(MonparamsRPT), "'", "''") & "')", cnADO, 3, 3)
+                    Next
+                    cnADO.CommitTrans()
+                Catch
+                    cnADO.RollbackTrans()
+                    Throw
+                End Try
             Else : Throw New Exception("Le code de l'export est vide !")
             End If
         Catch ex As Exception

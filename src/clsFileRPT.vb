@@ -48,9 +48,9 @@ Public Class clsFileRPT
                 If Code = "" Then
                     sSQL = "INSERT INTO ""CRFiles""(""TaskCode"", ""Name"") "
                     sSQL = sSQL + "VALUES(?, ?)"
-                    ' For a new row, the code is read back after the insert as the highest Code
-                    ' under the same TaskCode.
-                    sSQL_GetRPTCode = "SELECT MAX(""Code"") AS ""MaxCode"" FROM ""CRFiles"" WHERE ""TaskCode"" = ?"
+                    ' For a new row, the code is read back after the insert as the last value of
+                    ' the CRFiles sequence taken in this session.
+                    sSQL_GetRPTCode = "SELECT currval(pg_get_serial_sequence('""CRFiles""', 'Code')) AS ""MaxCode"""
                     oRs.Open(CreateCommand(sSQL, TaskCode, Path))
                 Else
                     sSQL = "UPDATE ""CRFiles"" SET ""Name"" = ? WHERE ""Code"" = ?"
@@ -58,7 +58,7 @@ Public Class clsFileRPT
                 End If
 
                 If Code = "" Then
-                    oRs.Open(CreateCommand(sSQL_GetRPTCode, TaskCode))
+                    oRs.Open(CreateCommand(sSQL_GetRPTCode))
                     Dim iNewCode As Integer = CInt(oRs.Fields.Item("MaxCode").Value)
                     oRs.Close()
                     Return iNewCode
@@ -126,8 +126,8 @@ Public Class clsFileRPT
                          "(SELECT DISTINCT ""CRExportCode"" FROM ""Sequences"" WHERE ""CRExportCode"" IS NOT NULL)", Code))
                 Do While Not oRs.EOF
                     oExport = New clsExport(oRs.Fields.Item("Code").Value.ToString, cnADO, ExecMode)
-                    oExport.Load()
                     Try
+                        oExport.Load()
                         oExport.Execute()
                     Catch ex As Exception
                         ' In manual mode the first failing export ends the loop and its error goes

@@ -130,8 +130,8 @@ Public Class clsPlanif
 
                 '------MAX CODE------
                 Dim MaxCode As Integer
-                ' The new schedule's code is taken as the highest Code belonging to this TaskCode.
-                Query = "SELECT MAX(""Code"") AS ""MaxCode"" FROM ""Planifications"" WHERE ""TaskCode"" = " & CInt(Me.TaskCode).ToString
+                ' The new schedule's code is the last value of its sequence taken in this session.
+                Query = "SELECT currval(pg_get_serial_sequence('""Planifications""', 'Code')) AS ""MaxCode"""
                 rs.Open(Query, cnADO, 3, 3)
                 MaxCode = rs.Fields("MaxCode").Value
                 rs.Close()
@@ -301,12 +301,12 @@ Public Class clsPlanif
                             Dim CRE As clsExport = Nothing
                             For i As Integer = 0 To Me.Seq.Rows.Count - 1
                                 CRE = New clsExport(Me.Seq.Rows(i)("Export").ToString, cnADO, ExecutionMode)
-                                CRE.Load()
                                 ' In GCService mode a failing export is rethrown, which stops the
                                 ' loop. The catch below then clears the marker without recording
                                 ' LastExecution. In other modes the failure is ignored and the
                                 ' next export runs.
                                 Try
+                                    CRE.Load()
                                     CRE.Execute()
                                 Catch ex As Exception
                                     If ExecutionMode = IXVINOR_ClassLib.Objets.enExecMode.GCService Then
@@ -359,7 +359,8 @@ Public Class clsPlanif
         Catch ex As Exception
             ' Clearing the marker here keeps a failed run from leaving the schedule flagged as
             ' running. The error is then rethrown with the "ExecutePlanification : " prefix.
-            rs.Open("UPDATE ""Planifications"" SET ""DateRunningExecution"" = NULL WHERE ""Code"" = " & CInt(Me.Code).ToString, cnADO, 3, 3)
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+            If Code <> "" Then rs.Open("UPDATE ""Planifications"" SET ""DateRunningExecution"" = NULL WHERE ""Code"" = " & CInt(Me.Code).ToString, cnADO, 3, 3)
             If Runtime.InteropServices.Marshal.IsComObject(rs) Then Runtime.InteropServices.Marshal.ReleaseComObject(rs)
             rs = Nothing
             Throw New Exception("ExecutePlanification : " & ex.Message)

@@ -62,15 +62,22 @@ Public Class clsReceivers
                 Dim sSQL As String
                 ' Deleting first and then inserting every key makes the table mirror the in-memory
                 ' set. If no CRExports row has this code, the subquery gives no value and nothing
-                ' is deleted.
+                ' is deleted. One transaction keeps the old rows when an insert fails.
                 sSQL = "DELETE FROM ""CRUsers"" WHERE ""CRExportCode"" = (SELECT ""Code"" FROM ""CRExports"" WHERE ""Code"" = ?)"
-                oRs.Open(CreateCommand(sSQL, ExportCode))
-                For Each sKey As String In htEmailsValues.Keys
-                    ' A key containing "@" is written to E_Mail; any other key is written to
-                    ' UserSAP.
-                    oRs.Open(CreateCommand("INSERT INTO ""CRUsers""(""CRExportCode"", " + IIf(sKey.Contains("@"), """E_Mail""", """UserSAP""") + ", ""NotifSAP"", ""NotifE_Mail"") VALUES(?, ?, ?, ?)", _
-                                           ExportCode, sKey, GetNotifSAP(sKey), GetNotifEmail(sKey)))
-                Next sKey
+                cnADO.BeginTrans()
+                Try
+                    oRs.Open(CreateCommand(sSQL, ExportCode))
+                    For Each sKey As String In htEmailsValues.Keys
+                        ' A key containing "@" is written to E_Mail; any other key is written to
+                        ' UserSAP.
+                        oRs.Open(CreateCommand("INSERT INTO ""CRUsers""(""CRExportCode"", " + IIf(sKey.Contains("@"), """E_Mail""", """UserSAP""") + ", ""NotifSAP"", ""NotifE_Mail"") VALUES(?, ?, ?, ?)", _
+                                               ExportCode, sKey, GetNotifSAP(sKey), GetNotifEmail(sKey)))
+                    Next sKey
+                    cnADO.CommitTrans()
+                Catch
+                    cnADO.RollbackTrans()
+                    Throw
+                End Try
             Else
                 Throw New Exception("Le code de l'export est vide !")
             End If
@@ -105,6 +112,7 @@ Public Class clsReceivers
             Loop
             oRs.Close()
         Catch ex As Exception
+            If oRs.State = ADODB.ObjectStateEnum.adStateOpen Then oRs.Close()
             ' Every failure, including a row with neither field filled, reaches the caller
             ' prefixed with "LoadReceivers".
             Throw New Exception("LoadReceivers : " + ex.Message)

@@ -42,9 +42,9 @@ Public Class clsTask
                     rs.Close()
                     rs.Open("INSERT INTO ""Tasks""(""Name"", ""PlanifTimeOut"") VALUES('" & IXVINOR_ClassLib.Objets.StrClean(Name) & "', " & TimeOut.ToString & ")", cnADO)
 
-                    ' The new row's code is read back as the highest Code in the whole Tasks
-                    ' table.
-                    QUERY = "SELECT MAX(""Code"") AS ""MaxCode"" FROM ""Tasks"""
+                    ' The new row's code is read back as the last value of the Tasks sequence
+                    ' taken in this session.
+                    QUERY = "SELECT currval(pg_get_serial_sequence('""Tasks""', 'Code')) AS ""MaxCode"""
                     rs.Open(QUERY, cnADO, 3, 3)
                     MaxCode = rs.Fields("MaxCode").Value
                     rs.Close()
@@ -53,6 +53,7 @@ Public Class clsTask
 
                 Else
                     'La tache exite 
+                    rs.Close()
                     Throw New Exception("INSERT : La tâche avec le nom '" & Name & "' existe déjà dans la base de données!")
                 End If
             Else

@@ -1,6 +1,7 @@
 ' Stand-in for ADODB (Microsoft ActiveX Data Objects, a COM library that is not on this machine).
 ' It does the work over the Npgsql driver: ConnectionString is an Npgsql connection string, a
-' Recordset reads every row of its statement at Open, and "?" placeholders bind in order.
+' Recordset reads every row of its statement at Open, and "?" placeholders bind in order. As in ADO,
+' a recordset stays open only for a statement that returns rows, and Open on an open one fails.
 Imports Npgsql
 
 Namespace ADODB
@@ -16,6 +17,11 @@ Namespace ADODB
         adParamInput = 1
     End Enum
 
+    Public Enum ObjectStateEnum
+        adStateClosed = 0
+        adStateOpen = 1
+    End Enum
+
     Public Class Connection
         Public ConnectionString As String = ""
         Friend Npg As NpgsqlConnection
@@ -28,6 +34,24 @@ Namespace ADODB
         Public Sub Close()
             Npg.Close()
         End Sub
+
+        ' The statements run until CommitTrans or RollbackTrans belong to one PostgreSQL transaction.
+        Public Function BeginTrans() As Integer
+            Tx = Npg.BeginTransaction()
+            Return 1
+        End Function
+
+        Public Sub CommitTrans()
+            Tx.Commit()
+            Tx = Nothing
+        End Sub
+
+        Public Sub RollbackTrans()
+            Tx.Rollback()
+            Tx = Nothing
+        End Sub
+
+        Private Tx As NpgsqlTransaction
     End Class
 
     Public Class Parameter
@@ -84,6 +108,14 @@ Namespace ADODB
         Private Rows As New List(Of Object())
         Private Position As Integer
 
+        Private bOpen As Boolean
+
+        Public ReadOnly Property State As ObjectStateEnum
+            Get
+                Return If(bOpen, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+            End Get
+        End Property
+
         Public ReadOnly Property EOF As Boolean
             Get
                 Return Position >= Rows.Count
@@ -92,6 +124,7 @@ Namespace ADODB
 
         ' A statement that returns no rows leaves the recordset at EOF.
         Public Sub Open(ByVal pSource As Object, Optional ByVal pConnection As Connection = Nothing, Optional ByVal pCursorType As Integer = -1, Optional ByVal pLockType As Integer = -1)
+            If bOpen Then Throw New InvalidOperationException("L'opération n'est pas autorisée si l'objet est ouvert.")
             Dim oCmd As Command = TryCast(pSource, Command)
             If oCmd Is Nothing Then oCmd = New Command With {.ActiveConnection = pConnection, .CommandText = pSource}
             Dim sSQL As String = oCmd.CommandText
@@ -106,6 +139,7 @@ Namespace ADODB
             Rows = New List(Of Object())
             Fields.Names = New List(Of String)
             Using oReader As NpgsqlDataReader = npgCmd.ExecuteReader()
+                bOpen = oReader.FieldCount > 0
                 For i As Integer = 0 To oReader.FieldCount - 1
                     Fields.Names.Add(oReader.GetName(i))
                 Next
@@ -125,6 +159,7 @@ Namespace ADODB
         End Sub
 
         Public Sub Close()
+            bOpen = False
             Rows.Clear()
             Position = 0
             Fields.Row = Nothing

@@ -67,6 +67,7 @@ Namespace SAPbobsCOM
         End Sub
 
         Public Sub DoQuery(ByVal pSQL As String)
+            If oRs.State = ADODB.ObjectStateEnum.adStateOpen Then oRs.Close()
             oRs.Open(pSQL, cnADO)
         End Sub
 

@@ -39,12 +39,12 @@ Public Class DataTests
     <Fact>
     Public Sub ExportRewritesAliasesSavesLoadsAndRemoves()
         Dim oExport As clsExport = NewExport(NewFile())
-        oExport.MailSubject = "Invoice $0 for $1"
+        oExport.MailSubject = "Invoice $0 for $1 and $12"
         oExport.ExportFormatType = clsExport.enExportFormat.HTML
         oExport.ExportHTMLRefresh = 0
         Dim oLoaded As clsExport = Saved(oExport)
         Assert.Contains("$[x]", Boxes())
-        Assert.Equal("Invoice $[0] for $[1]", oLoaded.MailSubject)
+        Assert.Equal("Invoice $[0] for $[1] and $[12]", oLoaded.MailSubject)
         Assert.Equal(60, oLoaded.ExportHTMLRefresh)
         oLoaded.Name = "Renamed"
         Assert.Equal(CInt(oLoaded.Code), oLoaded.Save())
@@ -76,6 +76,15 @@ Public Class DataTests
         oParams.Load()
         Assert.Equal(1, oParams.htParamsValue.Count)
         Assert.Equal("O'Neil", oParams.GetValue("Customer"))
+        ' A name too long for its column fails the save, which leaves the stored parameters whole.
+        Dim oLoaded As New clsExport(oParams.ExportCode, Cn, enExecMode.exManual)
+        oLoaded.Load()
+        oLoaded.ParamsRPT.Remove("Customer")
+        oLoaded.ParamsRPT.Add(New String("p"c, 300), "x")
+        oLoaded.Save()
+        Assert.Contains("SaveParamsRPT", Boxes())
+        oParams.Load()
+        Assert.Equal("O'Neil", oParams.GetValue("Customer"))
     End Sub
 
     <Fact>
@@ -90,6 +99,15 @@ Public Class DataTests
         Assert.Equal("1", oReceivers.GetNotifSAP("manager"))
         Assert.Equal("0", oReceivers.GetNotifEmail("manager"))
         Assert.Equal("1", oReceivers.GetNotifEmail("boss@example.com"))
+        ' An address too long for its column fails the save, which leaves the stored receivers whole.
+        Dim oLoaded As New clsExport(strCode, Cn, enExecMode.exManual)
+        oLoaded.Load()
+        oLoaded.Receivers.Remove("manager")
+        oLoaded.Receivers.Add(New String("a"c, 300) & "@example.com", False, True)
+        oLoaded.Save()
+        Assert.Contains("SaveParamsRPT", Boxes())
+        oReceivers.Load()
+        Assert.Equal(2, oReceivers.htEmailsValues.Count)
     End Sub
 
     <Fact>
@@ -110,6 +128,25 @@ Public Class DataTests
         Dim oAttachments As New clsAttachments(Saved(oExport).Code, Cn)
         oAttachments.Load()
         Assert.Equal({strFile}, oAttachments.lAttachments)
+    End Sub
+
+    <Fact>
+    Public Sub NewRowsGetTheirOwnCodeWhenAnotherClientHoldsAHigherOne()
+        Dim OtherClient = Sub(pTable As String, pParent As String, pParentCode As String)
+                              Scalar("INSERT INTO """ & pTable & """(""Code"", " & pParent & ") VALUES((SELECT COALESCE(MAX(""Code""), 0) + 1000 FROM """ & pTable & """), " & pParentCode & ")")
+                          End Sub
+        Scalar("INSERT INTO ""Tasks""(""Code"", ""Name"") VALUES((SELECT MAX(""Code"") + 1000 FROM ""Tasks""), 'Other client')")
+        Dim oTask As New clsTask("", Cn, enExecMode.exManual) With {.Name = "Own " & Guid.NewGuid.ToString}
+        Dim strTask As String = oTask.Save().ToString
+        Assert.Equal(oTask.Name, Scalar("SELECT ""Name"" FROM ""Tasks"" WHERE ""Code"" = " & strTask))
+        OtherClient("CRFiles", """TaskCode""", strTask)
+        Dim strFile As String = NewFile(strTask)
+        Assert.NotNull(Scalar("SELECT ""Name"" FROM ""CRFiles"" WHERE ""Code"" = " & strFile))
+        OtherClient("CRExports", """CRFileCode""", strFile)
+        Assert.Equal(strFile, Saved(NewExport(strFile)).FileCode)
+        OtherClient("Planifications", """TaskCode""", strTask)
+        Dim oPlan As New clsPlanif("", Cn, enExecMode.exManual) With {.TaskCode = strTask, .ExecMode = 1, .Value1 = 1, .UnitValue1 = "Minutes"}
+        Assert.Equal(1, Scalar("SELECT ""ExecMode"" FROM ""Planifications"" WHERE ""Code"" = " & oPlan.Save().ToString))
     End Sub
 
     <Fact>

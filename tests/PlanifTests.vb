@@ -95,5 +95,12 @@ Public Class PlanifTests
         Dim ex As Exception = Assert.Throws(Of Exception)(Sub() Run(NewTask(), enExecMode.GCService, EverySecond, {strFailing}))
         Assert.StartsWith("ExecutePlanification : ExecuteExport : ", ex.Message)
         Assert.Null(Scalar("SELECT ""LastExecution"" FROM ""Planifications"" WHERE ""Code"" = (SELECT MAX(""Code"") FROM ""Planifications"")"))
+        ' A plan without a sequence runs the task's files; a failing one in manual mode stops it alike.
+        Dim strTask As String = NewTask()
+        Dim oFileFailing As clsExport = NewExport(NewFile(strTask))
+        oFileFailing.ParamsRPTSQL = oFailing.ParamsRPTSQL
+        oFileFailing.Save()
+        ex = Assert.Throws(Of Exception)(Sub() Run(strTask, enExecMode.exManual, EverySecond))
+        Assert.StartsWith("ExecutePlanification : ExecuteFile : ", ex.Message)
     End Sub
 End Class
