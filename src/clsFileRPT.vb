@@ -50,7 +50,7 @@ Public Class clsFileRPT
                     sSQL = sSQL + "VALUES(?, ?)"
                     ' For a new row, the code is read back after the insert as the last value of
                     ' the CRFiles sequence taken in this session.
-                    sSQL_GetRPTCode = "SELECT currval(pg_get_serial_sequence('""CRFiles""', 'Code')) AS ""MaxCode"""
+                    sSQL_GetRPTCode = "SELECT currval(pg_get_serial_sequence('""CRFiles""', 'Code')) AS ""NewCode"""
                     oRs.Open(CreateCommand(sSQL, TaskCode, Path))
                 Else
                     sSQL = "UPDATE ""CRFiles"" SET ""Name"" = ? WHERE ""Code"" = ?"
@@ -59,7 +59,7 @@ Public Class clsFileRPT
 
                 If Code = "" Then
                     oRs.Open(CreateCommand(sSQL_GetRPTCode))
-                    Dim iNewCode As Integer = CInt(oRs.Fields.Item("MaxCode").Value)
+                    Dim iNewCode As Integer = CInt(oRs.Fields.Item("NewCode").Value)
                     oRs.Close()
                     Return iNewCode
                 Else

@@ -128,12 +128,11 @@ Public Class clsPlanif
                 End If
                 rs.Open(Query, cnADO, 3, 3)
 
-                '------MAX CODE------
-                Dim MaxCode As Integer
+                Dim NewCode As Integer
                 ' The new schedule's code is the last value of its sequence taken in this session.
-                Query = "SELECT currval(pg_get_serial_sequence('""Planifications""', 'Code')) AS ""MaxCode"""
+                Query = "SELECT currval(pg_get_serial_sequence('""Planifications""', 'Code')) AS ""NewCode"""
                 rs.Open(Query, cnADO, 3, 3)
-                MaxCode = rs.Fields("MaxCode").Value
+                NewCode = rs.Fields("NewCode").Value
                 rs.Close()
 
                 '-----Gestion des Sequences-----
@@ -143,13 +142,13 @@ Public Class clsPlanif
                     If Seq.Rows.Count > 0 And Seq.Columns.Count > 2 Then
                         For i As Integer = 0 To Seq.Rows.Count - 1
                             Query = "INSERT INTO ""Sequences""(""PlanifCode"", ""CRExportCode"", ""Delays"") "
-                            Query &= "VALUES(" & MaxCode.ToString & ", " & CInt(Seq.Rows(i)("Export")).ToString & ", " & CInt(Seq.Rows(i)("Delais")).ToString & ")"
+                            Query &= "VALUES(" & NewCode.ToString & ", " & CInt(Seq.Rows(i)("Export")).ToString & ", " & CInt(Seq.Rows(i)("Delais")).ToString & ")"
                             rs.Open(Query, cnADO, 3, 3)
                         Next
                     End If
                 End If
 
-                Return MaxCode
+                Return NewCode
             End If
         Catch ex As Exception
             Throw New Exception("insertionPlannif : " & ex.Message)

@@ -22,8 +22,8 @@ Public Class clsTask
     End Sub
 
     ''' <summary>
-    ''' With an empty Code this inserts a new task and returns the highest Code in Tasks as its
-    ''' code. It refuses a name already present, matched after StrClean. With a Code set it rewrites
+    ''' With an empty Code this inserts a new task and returns the code the database gave it.
+    ''' It refuses a name already present, matched after StrClean. With a Code set it rewrites
     ''' Name and PlanifTimeOut and returns that Code. Every error comes back prefixed "SaveTask : ".
     ''' </summary>
     Public Function Save() As Integer
@@ -32,7 +32,7 @@ Public Class clsTask
             If Code = "" Then
                 '-----------INSERTION-------------
                 Dim QUERY As String
-                Dim MaxCode As Integer
+                Dim NewCode As Integer
 
                 'On test si la tache saisie existe déjà dans la base de données
                 rs.Open("SELECT * FROM ""Tasks"" WHERE ""Name"" = '" & IXVINOR_ClassLib.Objets.StrClean(Name) & "'", cnADO)
@@ -44,12 +44,12 @@ Public Class clsTask
 
                     ' The new row's code is read back as the last value of the Tasks sequence
                     ' taken in this session.
-                    QUERY = "SELECT currval(pg_get_serial_sequence('""Tasks""', 'Code')) AS ""MaxCode"""
+                    QUERY = "SELECT currval(pg_get_serial_sequence('""Tasks""', 'Code')) AS ""NewCode"""
                     rs.Open(QUERY, cnADO, 3, 3)
-                    MaxCode = rs.Fields("MaxCode").Value
+                    NewCode = rs.Fields("NewCode").Value
                     rs.Close()
 
-                    Return MaxCode
+                    Return NewCode
 
                 Else
                     'La tache exite 
