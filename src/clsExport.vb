@@ -308,7 +308,7 @@ Partial Public Class clsExport
                         CnxType = CType(.Item("CnxType").Value, enCnxType)
                         ' Boolean columns are compared with 0, so any non-zero value gives
                         ' True.
-                        IfRow = IIf(.Item("IfRow").Value <> 0, True, False)
+                        IfRow = .Item("IfRow").Value <> 0
 
                         ' Fresh child objects replace the ones from New, so entries added in
                         ' memory before Load are discarded.
@@ -323,8 +323,8 @@ Partial Public Class clsExport
 
                         MailSubject = .Item("MailSubject").Value.ToString
                         MailBody = .Item("MailBody").Value.ToString
-                        MailBodyForceHTML = IIf(.Item("MailBodyForceHTML").Value <> 0, True, False)
-                        MailBodyEncodingHTML = IIf(.Item("MailBodyEncodingHTML").Value <> 0, True, False)
+                        MailBodyForceHTML = .Item("MailBodyForceHTML").Value <> 0
+                        MailBodyEncodingHTML = .Item("MailBodyEncodingHTML").Value <> 0
                         ' The integer column is assigned straight to the enum, and a number
                         ' outside 1-5 is kept as it is.
                         ExportFormatType = .Item("FileType").Value

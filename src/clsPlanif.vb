@@ -1,7 +1,7 @@
 Public Class clsPlanif
     ''' <summary>
-    ''' Stored as its integer through CInt (OneShot 0, Day 1, Week 2, Month 3), both in the EachMode
-    ''' column and in Execute's comparison.
+    ''' Stored as its integer through CInt (OneShot 0, Day 1, Week 2, Month 3) in the EachMode
+    ''' column.
     ''' </summary>
     Public Enum enPlanifEachMode
         OneShot 'Exécuter une fois à un jour et une heure défini
@@ -255,9 +255,7 @@ Public Class clsPlanif
                     EP.FreqScan = Value1
                 Else
                     EP.ExecutionType = IXVINOR_ClassLib.ExecutionProperties.Exec_Type.Planif_Mode
-                    ' EachMode is compared as an integer against the enum values, matching how it
-                    ' is stored.
-                    Select Case CInt(EachMode)
+                    Select Case EachMode
                         Case enPlanifEachMode.OneShot
                             EP.ExecPlanifType = IXVINOR_ClassLib.ExecutionProperties.Planif_Type.Once
                             EP.ExecPlanifDay = CDate(Value2)
@@ -319,7 +317,7 @@ Public Class clsPlanif
                             rs.Open("SELECT ""Code"" FROM ""CRFiles"" WHERE ""TaskCode"" = " & CInt(Me.TaskCode).ToString, cnADO, 3, 3)
                             Dim Fil As clsFileRPT = Nothing
                             While Not rs.EOF
-                                Fil = New clsFileRPT(CStr(rs.Fields("Code").Value.ToString), cnADO, ExecutionMode)
+                                Fil = New clsFileRPT(rs.Fields("Code").Value.ToString, cnADO, ExecutionMode)
                                 Fil.Load()
                                 Fil.Execute()
                                 rs.MoveNext()
@@ -332,7 +330,7 @@ Public Class clsPlanif
                         rs.Open("SELECT ""Code"" FROM ""CRFiles"" WHERE ""TaskCode"" = " & CInt(Me.TaskCode).ToString, cnADO, 3, 3)
                         Dim Fil As clsFileRPT = Nothing
                         While Not rs.EOF
-                            Fil = New clsFileRPT(CStr(rs.Fields("Code").Value.ToString), cnADO, ExecutionMode)
+                            Fil = New clsFileRPT(rs.Fields("Code").Value.ToString, cnADO, ExecutionMode)
                             Fil.Load()
                             Fil.Execute()
                             rs.MoveNext()
