@@ -360,9 +360,6 @@ Partial Public Class clsExport
         ''' before ExecuteExport runs.
         ''' </summary>
         Public Sub Execute()
-            Dim rs As New ADODB.Recordset
-            Dim com As SAPbobsCOM.Company = New SAPbobsCOM.CompanyClass()
-
             Dim strMessage As String = ""
             Dim strSQL As String = ""
 
@@ -500,10 +497,10 @@ Public Class clsParamsRPT
                 cnADO.BeginTrans()
                 Try
                     rs.Open(strSQL, cnADO, 3, 3)
-                    For Each MonparamsRPT As String In htParamsValue.Keys
+                    For Each strParam As String In htParamsValue.Keys
                         ' Name and value are quoted with single quotes doubled, while ExportCode
                         ' goes in without quotes.
-                        rs.Open("INSERT INTO ""CRParams""(""CRExportCode"", ""Params"", ""ParamsValues"") VALUES(" & ExportCode & ", '" & Replace(MonparamsRPT, "'", "''") & "', '" & Replace(GetValue(MonparamsRPT), "'", "''") & "')", cnADO, 3, 3)
+                        rs.Open("INSERT INTO ""CRParams""(""CRExportCode"", ""Params"", ""ParamsValues"") VALUES(" & ExportCode & ", '" & Replace(strParam, "'", "''") & "', '" & Replace(GetValue(strParam), "'", "''") & "')", cnADO, 3, 3)
                     Next
                     cnADO.CommitTrans()
                 Catch
